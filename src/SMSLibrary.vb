@@ -1,0 +1,85 @@
+Imports System.IO
+Imports ICSharpCode.SharpZipLib.Core
+Imports ICSharpCode.SharpZipLib.Zip
+Imports System.Xml
+
+
+Public Class SMSLibrary
+    ''' <summary>
+    ''' Writes one XML request file into the pickup folder per call. The name combines schedule
+    ''' time, campaign ID and the current time to a ten-thousandth of a second, so repeat calls get
+    ''' distinct names; a same-named file is overwritten.
+    ''' </summary>
+    Public Shared Sub SendSMS(ByVal CampaignID As Long, ByVal HermesFolder As String, ByVal MSISDNList As List(Of String), ByVal Message As String, ByVal VendorName As String, ByVal ScheduleDateTime As DateTime)
+
+        'Handle Creation of XML Settings
+        Dim FileWriter As XmlWriterSettings
+
+        'Create the XML Object and initialize its settings
+        FileWriter = New XmlWriterSettings
+        FileWriter.Indent = True
+
+        'Utilize an Output Path
+        If HermesFolder.EndsWith("\") = False Then
+            ' Ensures a separator before the file name, e.g. "C:\Out" becomes "C:\Out\".
+            HermesFolder = HermesFolder & "\"
+        End If
+
+        'Handle Creation of XML Writer
+        Dim XMLOutput As XmlWriter
+        Dim MSISDN As String
+
+        'Utilize the XML Writer with Proper Settings Saving to the HermesFolder Given
+        XMLOutput = XmlWriter.Create(HermesFolder & "s_IMSUK_" & ScheduleDateTime.ToString("yyyyMMddHHmmss") & "_" & CampaignID & "_" & Now.ToString("yyyyMMddHHmmssffff") & ".xml", FileWriter)
+        ' Disposing the writer flushes and closes the file even when a write throws.
+        Using XMLOutput
+
+            'Start the Document XML
+            XMLOutput.WriteStartDocument()
+
+            'Start the MessageDetails Element
+            XMLOutput.WriteStartElement("MessageDetails")
+
+            'Write the xmlns Attributes
+            XMLOutput.WriteAttributeString("xmlns", "xsi", Nothing, "http://www.w3.org/2001/XMLSchema-instance")
+            ' Passing "xmlns" as the prefix with no namespace emits a namespace declaration
+            ' (xmlns:xsd) rather than an ordinary attribute.
+            XMLOutput.WriteAttributeString("xmlns", "xsd", Nothing, "http://www.w3.org/2001/XMLSchema")
+
+            'Write the UserMsgID and UserTag Fields
+            XMLOutput.WriteElementString("UserMsgID", Guid.NewGuid.ToString)
+            XMLOutput.WriteElementString("UserTag", "NA")
+
+            'Print MSISDNList
+            XMLOutput.WriteStartElement("MSISDNList")
+
+            'Write the MSISDN Details
+            For Each MSISDN In MSISDNList
+                XMLOutput.WriteStartElement("MSISDNDetails")
+                XMLOutput.WriteElementString("MSISDN", MSISDN)
+                ' MCC and MNC are the same fixed values for every number.
+                XMLOutput.WriteElementString("MCC", "000")
+                XMLOutput.WriteElementString("MNC", "00")
+                XMLOutput.WriteEndElement()
+            Next
+
+            'Close the MSISDNList Element
+            XMLOutput.WriteEndElement()
+
+            'Write the SMSMessage Now to the XML Writer
+            XMLOutput.WriteElementString("SMSMessage", Message)
+            XMLOutput.WriteElementString("VendorName", VendorName)
+            ' The Long campaign ID is written as its decimal text.
+            XMLOutput.WriteElementString("CampaignID", CampaignID)
+
+
+            'Close the MessageDetails Element
+            XMLOutput.WriteEndElement()
+
+            'Close the XML Document
+            XMLOutput.WriteEndDocument()
+
+        End Using
+    End Sub
+ 
+End Class

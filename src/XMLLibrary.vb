@@ -1,0 +1,214 @@
+Imports System.Xml
+
+Public Class XMLLibrary
+
+    ''' <summary>
+    ''' The chosen member decides the type of the value returned.
+    ''' </summary>
+    Public Enum XMLDataType
+        [String] = 0
+        [Integer] = 1
+        [DateTime] = 2
+        [Long] = 3
+    End Enum
+
+    ''' <summary>
+    ''' Returns a String, Integer, DateTime or Long according to DataType. A missing attribute,
+    ''' unparsable text or any exception, including a Nothing node, gives "", 0 or 1 Jan 1900
+    ''' instead of throwing, so a stored zero looks the same as a missing one.
+    ''' </summary>
+    Public Shared Function GetAttributeValue(ByVal Node As XmlNode, ByVal AttributeName As String, ByVal DataType As XMLDataType) As Object
+        'The Value to Obtain
+        Dim Output As Object = New Object
+
+        'Create an Output of the Same Type of Data
+        Select Case DataType
+            'Handle the String Portion Here
+            Case XMLDataType.String
+                Try
+                    ' Node.Attributes is Nothing for non-element nodes; the resulting exception is
+                    ' caught and yields "".
+                    If Node.Attributes.Item(AttributeName) IsNot Nothing Then
+                        Output = New [String](Node.Attributes.Item(AttributeName).Value)
+                    Else
+                        Output = New [String]("")
+                    End If
+
+                Catch
+                    'It Was Blank, so set it to Blank Here:
+                    Output = New [String]("")
+                End Try
+
+                'Handle the Integer Portion Here
+            Case XMLDataType.[Integer]
+                ' IsNumeric accepts text CInt cannot hold, e.g. "3000000000"; the overflow is
+                ' caught and gives 0. Fractions are rounded, so "12.6" gives 13.
+                Try
+                    'Create the Integer
+                    Dim first As Integer = New Integer()
+                    Output = first
+
+                    'Check if the Node and AttributeName Exist or not
+                    If Node.Attributes.Item(AttributeName) IsNot Nothing AndAlso IsNumeric(Node.Attributes.Item(AttributeName).Value) = True Then
+                        'Now Set it from the Node
+                        Output = CInt(Node.Attributes.Item(AttributeName).Value)
+                    Else
+                        'It Was Blank, so set it to Zero Here:
+                        Output = 0
+                    End If
+                Catch
+                    'It Was Blank, so set it to Zero Here:
+                    Output = 0
+                End Try
+
+                'Handle the Date/Time Here
+            Case XMLDataType.[DateTime]
+                Dim value1 As DateTime
+                ' IsDate and CDate follow the current culture, so "03/04/2020" can read as March
+                ' or April depending on the thread.
+                Try
+                    'Check if the Node and AttributeName Exist or not
+                    If Node.Attributes.Item(AttributeName) IsNot Nothing AndAlso IsDate(Node.Attributes.Item(AttributeName).Value) = True Then
+
+                        'Set the Value Here
+                        value1 = CDate(Node.Attributes.Item(AttributeName).Value)
+                        ' Rebuilding from Ticks leaves the Kind Unspecified.
+                        Dim value As New DateTime(value1.Ticks)
+                        Output = value
+
+                    Else
+                        ' The date literal is always 1 Jan 1900, whatever the culture.
+                        Dim value As DateTime = #1/1/1900#
+                        value1 = New DateTime(value.Ticks)
+                        Output = value1
+                    End If
+                Catch
+                    Dim value As DateTime = #1/1/1900#
+                    value1 = New DateTime(value.Ticks)
+                    Output = value1
+                End Try
+
+                'Handle the Long Integer Here
+            Case XMLDataType.Long
+                Try
+                    'Create the Long Integer
+                    Dim first As Long = New Long()
+                    Output = first
+
+                    'Check if the Node and AttributeName Exist or not
+                    If Node.Attributes.Item(AttributeName) IsNot Nothing AndAlso IsNumeric(Node.Attributes.Item(AttributeName).Value) = True Then
+                        'Now Set it from the Node
+                        Output = CLng(Node.Attributes.Item(AttributeName).Value)
+                    Else
+                        'It Was Blank, so set it to Zero Here:
+                        Output = 0
+                    End If
+                Catch
+                    'It Was Blank, so set it to Zero Here:
+                    Output = 0
+                End Try
+        End Select
+
+        'Return the Output as a String, Int, or Date Time
+        Return Output
+
+    End Function
+
+    ''' <summary>
+    ''' Same defaults as GetAttributeValue. XPath is evaluated relative to Node and only the first
+    ''' match is used.
+    ''' </summary>
+    Public Shared Function GetInnerText(ByVal Node As XmlNode, ByVal XPath As String, ByVal DataType As XMLDataType) As Object
+        'The Value to Obtain
+        Dim Output As Object = New Object
+
+        'Create an Output of the Same Type of Data
+        Select Case DataType
+            'Handle the String Portion Here
+            Case XMLDataType.String
+                ' InnerText joins the text of all descendants, e.g. <a>1<b>2</b></a> gives "12".
+                Try
+                    'Now Check that the Node.SelectSingleNode(XPath) isnt Nothing and its InnerText isnt Nothing
+                    If Node.SelectSingleNode(XPath) IsNot Nothing AndAlso Node.SelectSingleNode(XPath).InnerText IsNot Nothing Then
+                        'Now Set it from the Node
+                        Output = New [String](Node.SelectSingleNode(XPath).InnerText)
+                    Else
+                        'It Was Blank, so set it to Blank Here:
+                        Output = New [String]("")
+                    End If
+                Catch
+                    'It Was Blank, so set it to Blank Here:
+                    Output = New [String]("")
+                End Try
+
+                'Handle the Integer Portion Here
+            Case XMLDataType.[Integer]
+                'Create the Integer
+                Dim first As Integer = New Integer()
+                Output = first
+                ' Commas are removed before conversion, so "1,234" gives 1234. Values outside
+                ' Integer range are caught and give 0.
+                Try
+                    'Now Check that the Node.SelectSingleNode(XPath) isnt Nothing and its InnerText is Numeric
+                    If Node.SelectSingleNode(XPath) IsNot Nothing AndAlso Node.SelectSingleNode(XPath).InnerText IsNot Nothing AndAlso IsNumeric(Node.SelectSingleNode(XPath).InnerText) = True Then
+                        'Now Set it from the Node
+                        Output = CInt(Replace(Node.SelectSingleNode(XPath).InnerText, ",", ""))
+                    Else
+                        'It Was Blank, so set it to Zero Here:
+                        Output = 0
+                    End If
+                Catch
+                    'It Was Blank, so set it to Zero Here:
+                    Output = 0
+                End Try
+
+                'Handle the Date/Time Here
+            Case XMLDataType.[DateTime]
+                Dim value1 As DateTime
+                Try
+                    'Now Check that the Node.SelectSingleNode(XPath) isnt Nothing and its InnerText is a Date
+                    If Node.SelectSingleNode(XPath) IsNot Nothing AndAlso Node.SelectSingleNode(XPath).InnerText IsNot Nothing AndAlso IsDate(Node.SelectSingleNode(XPath).InnerText) = True Then
+                        'Now Set it from the Node
+                        Dim value As DateTime = CDate(Node.SelectSingleNode(XPath).InnerText)
+                        value1 = New DateTime(value.Ticks)
+                        Output = value1
+                    Else
+                        'It Was Blank, so set it to the Default Date Here:
+                        Dim value As DateTime = #1/1/1900#
+                        value1 = New DateTime(value.Ticks)
+                        Output = value1
+                    End If
+                Catch
+                    'It Was Blank, so set it to the Default Date Here:
+                    Dim value As DateTime = #1/1/1900#
+                    value1 = New DateTime(value.Ticks)
+                    Output = value1
+                End Try
+
+                'Handle the Long Integer Here
+            Case XMLDataType.Long
+                'Create the Long Integer
+                Dim first As Long = New Long()
+                Output = first
+                ' Values outside Long range are caught and give 0.
+                Try
+                    'Now Check that the Node.SelectSingleNode(XPath) isnt Nothing and its InnerText is Numeric
+                    If Node.SelectSingleNode(XPath) IsNot Nothing AndAlso Node.SelectSingleNode(XPath).InnerText IsNot Nothing AndAlso IsNumeric(Node.SelectSingleNode(XPath).InnerText) = True Then
+                        'Now Set it from the Node
+                        Output = CLng(Replace(Node.SelectSingleNode(XPath).InnerText, ",", ""))
+                    Else
+                        'It Was Blank, so set it to Zero Here:
+                        Output = 0
+                    End If
+                Catch
+                    'It Was Blank, so set it to Zero Here:
+                    Output = 0
+                End Try
+        End Select
+
+        'Return the Output as a String, Int, or Date Time
+        Return Output
+
+    End Function
+
+End Class
