@@ -1,4 +1,4 @@
-Imports DatabaseLibrary
+Imports SyveNex.DatabaseLibrary
 Imports System.Configuration
 Public Class EventLogger
     <Serializable()> _

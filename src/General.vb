@@ -1,7 +1,7 @@
 #Region " Imports "
 
 Imports System.Configuration
-Imports DatabaseLibrary
+Imports SyveNex.DatabaseLibrary
 Imports System.Text.RegularExpressions
 Imports System.Net.Mail
 Imports System.Messaging
@@ -376,7 +376,7 @@ Public Class General
 
 		If Not Result Is Nothing AndAlso Result.Tables.Count > 0 AndAlso Result.Tables(0).Rows.Count > 0 Then
 			Try
-				VATRate = CDec(Result.Tables(0)(0).Item(0))
+				VATRate = CDec(Result.Tables(0).Rows(0).Item(0))
 			Catch
 				VATRate = CDec(ConfigurationManager.AppSettings("CurrentVAT"))
 			End Try
