@@ -28,8 +28,8 @@ Public Class XMLLibrary
                 Try
                     ' Node.Attributes is Nothing for non-element nodes; the resulting exception is
                     ' caught and yields "".
-                    If Node.Attributes.Item(AttributeName) IsNot Nothing Then
-                        Output = New [String](Node.Attributes.Item(AttributeName).Value)
+                    If Node.Attributes.ItemOf(AttributeName) IsNot Nothing Then
+                        Output = New [String](Node.Attributes.ItemOf(AttributeName).Value)
                     Else
                         Output = New [String]("")
                     End If
@@ -49,9 +49,9 @@ Public Class XMLLibrary
                     Output = first
 
                     'Check if the Node and AttributeName Exist or not
-                    If Node.Attributes.Item(AttributeName) IsNot Nothing AndAlso IsNumeric(Node.Attributes.Item(AttributeName).Value) = True Then
+                    If Node.Attributes.ItemOf(AttributeName) IsNot Nothing AndAlso IsNumeric(Node.Attributes.ItemOf(AttributeName).Value) = True Then
                         'Now Set it from the Node
-                        Output = CInt(Node.Attributes.Item(AttributeName).Value)
+                        Output = CInt(Node.Attributes.ItemOf(AttributeName).Value)
                     Else
                         'It Was Blank, so set it to Zero Here:
                         Output = 0
@@ -68,10 +68,10 @@ Public Class XMLLibrary
                 ' or April depending on the thread.
                 Try
                     'Check if the Node and AttributeName Exist or not
-                    If Node.Attributes.Item(AttributeName) IsNot Nothing AndAlso IsDate(Node.Attributes.Item(AttributeName).Value) = True Then
+                    If Node.Attributes.ItemOf(AttributeName) IsNot Nothing AndAlso IsDate(Node.Attributes.ItemOf(AttributeName).Value) = True Then
 
                         'Set the Value Here
-                        value1 = CDate(Node.Attributes.Item(AttributeName).Value)
+                        value1 = CDate(Node.Attributes.ItemOf(AttributeName).Value)
                         ' Rebuilding from Ticks leaves the Kind Unspecified.
                         Dim value As New DateTime(value1.Ticks)
                         Output = value
@@ -96,9 +96,9 @@ Public Class XMLLibrary
                     Output = first
 
                     'Check if the Node and AttributeName Exist or not
-                    If Node.Attributes.Item(AttributeName) IsNot Nothing AndAlso IsNumeric(Node.Attributes.Item(AttributeName).Value) = True Then
+                    If Node.Attributes.ItemOf(AttributeName) IsNot Nothing AndAlso IsNumeric(Node.Attributes.ItemOf(AttributeName).Value) = True Then
                         'Now Set it from the Node
-                        Output = CLng(Node.Attributes.Item(AttributeName).Value)
+                        Output = CLng(Node.Attributes.ItemOf(AttributeName).Value)
                     Else
                         'It Was Blank, so set it to Zero Here:
                         Output = 0
