@@ -4,7 +4,7 @@ Imports SyveNex
 Public Class GeneralTests
     <Fact>
     Public Sub SettingsTakeTheFirstKeyFound()
-        Assert.Equal("20", General.GetConfigurationSetting("NoSuchKey", "CurrentVAT"))
+        Assert.Equal("17.5", General.GetConfigurationSetting("NoSuchKey", "CurrentVAT"))
         Assert.Null(General.GetConfigurationSetting("NoSuchKey"))
         Assert.Contains("Initial Catalog=Systems", General.GetConnectionString("NoSuchName", "Systems"))
         Assert.Null(General.GetConnectionString("NoSuchName"))
@@ -38,6 +38,24 @@ Public Class GeneralTests
         Dim Tampered As String = Obscured.Substring(0, 5) & ChrW(AscW(Obscured(5)) + 1) & Obscured.Substring(6)
         Assert.Equal("0", General.DecryptMX(Tampered))
         Assert.Equal("0", General.DecryptMX(""))
+    End Sub
+
+    <Fact>
+    Public Sub CheckIPAccessAgainstTheList()
+        Dim Systems As String = General.GetConnectionString("Systems")
+        Assert.True(General.CheckIPAccess("192.0.2.10", General.IPAccessTypes.InAppBilling, False, Systems))
+        Assert.False(General.CheckIPAccess("192.0.2.20", General.IPAccessTypes.InAppBilling, True, Systems))
+        Assert.True(General.CheckIPAccess("192.0.2.30", General.IPAccessTypes.InAppBilling, True, Systems))
+        ' Nothing listens on port 1, so the list can't be read.
+        Assert.True(General.CheckIPAccess("192.0.2.10", General.IPAccessTypes.InAppBilling, True, "Data Source=127.0.0.1,1;User ID=sa;Password=x;Connect Timeout=2"))
+        Assert.False(General.CheckIPAccess("192.0.2.10", General.IPAccessTypes.InAppBilling, False, "Data Source=127.0.0.1,1;User ID=sa;Password=x;Connect Timeout=2"))
+    End Sub
+
+    <Fact>
+    Public Sub VATRateForADateElseCurrentVAT()
+        Assert.Equal(15D, General.GetVATRate(New DateTime(2009, 6, 1)))
+        Assert.Equal(20D, General.GetVATRate(New DateTime(2012, 1, 1)))
+        Assert.Equal(17.5D, General.GetVATRate(New DateTime(2000, 1, 1)))
     End Sub
 
     <Fact>
