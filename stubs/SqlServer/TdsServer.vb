@@ -55,8 +55,6 @@ Module TdsServer
                         Descriptor = TransactionRequest(New BinaryReader(New MemoryStream(Payload)), Writer, Descriptor)
                     Case &H3
                         Rpc(New BinaryReader(New MemoryStream(Payload)), Writer)
-                    Case &H6
-                        WriteDone(Writer, &HFD, &H20, 0, 0)
                 End Select
                 Send(Stream, Reply.ToArray())
             Loop
