@@ -71,7 +71,8 @@ Public Class DirectoryMonitor
         If Me.IsRunning Then
             Me.IsRunning = False
             Me.ResetEvent.Set()
-            Me.ProcessThread.Abort()
+            ' The thread ends after the pass it is in, and sets FinishEvent.
+            Me.ProcessThread.Join()
             ProcessThread = Nothing
         End If
 
@@ -94,8 +95,8 @@ Public Class DirectoryMonitor
         Dim CurrentDetail As MonitorDetails = Nothing
         Dim ts As TimeSpan = TimeSpan.FromSeconds(4)
 
-        Do While Me.IsRunning
-            ' Details must hold at least one entry whenever this line runs.
+        ' The loop also ends once every entry has been removed.
+        Do While Me.IsRunning AndAlso Me.Details.Count > 0
             CurrentDetail = Me.Details.Item(DetailIndex)
 
             If CurrentDetail.FileList.Count = 0 Then
@@ -142,6 +143,14 @@ Public Class DirectoryMonitor
                     Err.Type = LogWriter.ErrorType.Error
                     Err.Summary = "The directory path was too long"
                     Err.Description = "The directory path provided was too long: """ & CurrentDetail.DirectoryPath & """"
+                    Err.StackTrace = ex.Message & ex.StackTrace
+                    Err.ComponentName = "Directory Monitor"
+                    LogWriter.LogEvent(Err, False, True, Nothing)
+                Catch ex As UnauthorizedAccessException
+                    Dim Err As New LogWriter.ErrorDetails
+                    Err.Type = LogWriter.ErrorType.Error
+                    Err.Summary = "No permissions to access monitor directory"
+                    Err.Description = "Permission denied to access monitor directory """ & CurrentDetail.DirectoryPath & """"
                     Err.StackTrace = ex.Message & ex.StackTrace
                     Err.ComponentName = "Directory Monitor"
                     LogWriter.LogEvent(Err, False, True, Nothing)
@@ -193,7 +202,7 @@ Public Class DirectoryMonitor
             Me.ResetEvent.WaitOne(ts, False)
         Loop
 
-        ' FinishEvent is signalled only when the loop ends because IsRunning became False.
+        Me.IsRunning = False
         Me.EndEvent.Set()
     End Sub
 
@@ -207,32 +216,32 @@ Public Class DirectoryMonitor
         If CurrentDetail.SearchSubDirectories Then
             'get directories
             Dim SubDirs() As System.IO.DirectoryInfo
-            Try
-                SubDirs = Directory.GetDirectories
-                For Each SubDir As DirectoryInfo In SubDirs
+            SubDirs = Directory.GetDirectories
+            For Each SubDir As DirectoryInfo In SubDirs
+                Try
                     'make sure that the current directory doesn't need to be excluded
                     If ExcludeDirectories Is Nothing OrElse Not ExcludeDirectories.Contains(SubDir.Name.ToLower) Then
                         'get files in this directory
                         GetFilesInDirectory(SubDir, CurrentDetail)
                     End If
-                Next
-            Catch ex As DirectoryNotFoundException
-                Dim Err As New LogWriter.ErrorDetails
-                Err.Type = LogWriter.ErrorType.Error
-                Err.Summary = "Monitored directory wasn't found"
-                Err.Description = "The directory to be monitored could not be found: """ & Directory.FullName & """"
-                Err.StackTrace = ex.Message & ex.StackTrace
-                Err.ComponentName = "Directory Monitor"
-                LogWriter.LogEvent(Err, False, True, Nothing)
-            Catch ex As UnauthorizedAccessException
-                Dim Err As New LogWriter.ErrorDetails
-                Err.Type = LogWriter.ErrorType.Error
-                Err.Summary = "No permissions to access monitor directory"
-                Err.Description = "Permission denied to access monitor directory """ & Directory.FullName & """"
-                Err.StackTrace = ex.Message & ex.StackTrace
-                Err.ComponentName = "Directory Monitor"
-                LogWriter.LogEvent(Err, False, True, Nothing)
-            End Try
+                Catch ex As DirectoryNotFoundException
+                    Dim Err As New LogWriter.ErrorDetails
+                    Err.Type = LogWriter.ErrorType.Error
+                    Err.Summary = "Monitored directory wasn't found"
+                    Err.Description = "The directory to be monitored could not be found: """ & SubDir.FullName & """"
+                    Err.StackTrace = ex.Message & ex.StackTrace
+                    Err.ComponentName = "Directory Monitor"
+                    LogWriter.LogEvent(Err, False, True, Nothing)
+                Catch ex As UnauthorizedAccessException
+                    Dim Err As New LogWriter.ErrorDetails
+                    Err.Type = LogWriter.ErrorType.Error
+                    Err.Summary = "No permissions to access monitor directory"
+                    Err.Description = "Permission denied to access monitor directory """ & SubDir.FullName & """"
+                    Err.StackTrace = ex.Message & ex.StackTrace
+                    Err.ComponentName = "Directory Monitor"
+                    LogWriter.LogEvent(Err, False, True, Nothing)
+                End Try
+            Next
 
         End If
 

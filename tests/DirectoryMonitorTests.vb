@@ -39,10 +39,20 @@ Public Class DirectoryMonitorTests
         Next
         Monitor.StopMonitoring()
         Assert.False(Monitor.IsMonitorRunning())
+        Assert.True(Monitor.FinishEvent.WaitOne(5000))
 
         File.WriteAllText(Path.Combine(Folder, "file3.txt"), "late")
         Thread.Sleep(5000)
         Assert.Equal({"Monitor1:file1.txt", "Monitor1:file2.txt", "Monitor1:file10.txt"}, Received)
         Assert.True(File.Exists(Path.Combine(Folder, "Archive", "file0.txt")))
+    End Sub
+
+    <Fact>
+    Public Sub MonitorOfOnlyAMissingDirectoryEnds()
+        Dim Missing As String = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString())
+        Dim Monitor As New DirectoryMonitor("Monitor2", New List(Of MonitorDetails) From {New MonitorDetails(Missing)}, Function(FilePath As String, MonitorID As String) True)
+        Monitor.StartMonitoring()
+        Assert.True(Monitor.FinishEvent.WaitOne(10000))
+        Assert.False(Monitor.IsMonitorRunning())
     End Sub
 End Class
