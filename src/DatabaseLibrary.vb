@@ -153,10 +153,11 @@ Public Class DatabaseLibrary
                 If Me.InitializeProcedure Then
                     XMLSieve = Me.Database.ExecuteXmlReader(Me.Command)
 
-                    ' Result is replaced on each pass, so the returned text is the last element
-                    ' ReadOuterXml produced, unlike the Transaction version, which joins all rows.
-                    Do While XMLSieve.Read
-                        Result = XMLSieve.ReadOuterXml
+                    ' ReadOuterXml moves on to the next element itself, so every element is joined,
+                    ' as the Transaction version joins all rows.
+                    XMLSieve.Read()
+                    Do While Not XMLSieve.EOF
+                        Result = Result & XMLSieve.ReadOuterXml
                     Loop
 
                     XMLSieve.Close()
@@ -169,6 +170,10 @@ Public Class DatabaseLibrary
                 Throw
             Finally
 
+                ' The reader leaves the command's connection open, so both are closed here, also
+                ' after an error.
+                If Not XMLSieve Is Nothing Then XMLSieve.Close()
+                If Not Me.Command Is Nothing AndAlso Not Me.Command.Connection Is Nothing Then Me.Command.Connection.Close()
                 Me.UninitializeProcedure()
 
             End Try
@@ -233,9 +238,9 @@ Public Class DatabaseLibrary
                     If DBParam.Direction <> System.Data.ParameterDirection.Input Then
 
                         ' The dictionary entry is replaced with the command's parameter, which
-                        ' holds the value the server set. The key is the name with every "@"
-                        ' removed, so a name added as "@Total" is read back under "Total".
-                        Me.Parameters.Item(Replace(DBParam.ParameterName, "@", "")) = DBParam
+                        ' holds the value the server set. The key is the name as it was added, with
+                        ' or without "@".
+                        Me.Parameters.Item(If(Me.Parameters.ContainsKey(DBParam.ParameterName), DBParam.ParameterName, Replace(DBParam.ParameterName, "@", ""))) = DBParam
 
                     End If
 
@@ -600,9 +605,10 @@ Public Class DatabaseLibrary
 
                 For Each Param As System.Data.Common.DbParameter In proc.Parameters.Values
 
-                    ' The proc's own parameter objects are added, with the direction, type, size
-                    ' and value set by AddParameter.
-                    proc.Command.Parameters.Add(Param)
+                    ' Copies of the proc's parameter objects are added, with the direction, type,
+                    ' size and value set by AddParameter; a parameter can belong to one command
+                    ' only, so the same proc can run again.
+                    proc.Command.Parameters.Add(CType(Param, ICloneable).Clone())
 
                 Next
             End If
@@ -622,9 +628,8 @@ Public Class DatabaseLibrary
 
                     If DBParam.Direction <> System.Data.ParameterDirection.Input Then
 
-                        ' Same write-back as in StoredProc: keys have every "@" removed, so names
-                        ' added without "@" are read back under the key they were added with.
-                        proc.Parameters.Item(Replace(DBParam.ParameterName, "@", "")) = DBParam
+                        ' Same write-back as in StoredProc, under the key the name was added with.
+                        proc.Parameters.Item(If(proc.Parameters.ContainsKey(DBParam.ParameterName), DBParam.ParameterName, Replace(DBParam.ParameterName, "@", ""))) = DBParam
 
                     End If
 

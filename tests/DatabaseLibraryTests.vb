@@ -30,6 +30,12 @@ Public Class DatabaseLibraryTests
 
         Assert.Equal("<SystemEvent EventID=""" & EventID & """ EventDetails=""kinds"" />", EventXml(EventID))
         Assert.Equal("", EventXml(-1))
+        ' A NULL EventID reads every event back, one element each.
+        Dim All As DatabaseLibrary.StoredProc = DatabaseLibrary.CreateStoredProcedure("SystemEvents_GetXml", Systems)
+        All.AddParameter("EventID")
+        Dim Events As String = All.ExecuteXMLReader()
+        Assert.Contains("<SystemEvent EventID=""" & EventID & """", Events)
+        Assert.Contains("<SystemEvent EventID=""" & (EventID + 1) & """", Events)
     End Sub
 
     <Fact>
@@ -39,6 +45,12 @@ Public Class DatabaseLibraryTests
         Save.AddParameter("EventID", 0)
         Save.AddParameter("EventDetails", "in transaction", True)
         Dim EventID As Integer = CInt(Trans.ExecuteScalar(Save))
+        ' The same procedure runs again, as does one that already ran on its own with an output.
+        Assert.True(CInt(Trans.ExecuteScalar(Save)) > EventID)
+        Dim Output As DatabaseLibrary.StoredProc = DatabaseLibrary.CreateStoredProcedure("SystemEvents_Save", Systems)
+        Output.AddParameter("EventID", DbType.Int32, 4, DatabaseLibrary.ParameterDirection.Output)
+        Output.ExecuteNonQuery()
+        Assert.Equal(1, Trans.ExecuteNonQuery(Output))
 
         Dim Read As DatabaseLibrary.StoredProc = DatabaseLibrary.CreateStoredProcedure("SystemEvents_GetXml", Systems)
         Read.AddParameter("EventID", EventID)

@@ -82,17 +82,17 @@ Module Procedures
     End Function
 
     ''' <summary>
-    ''' The stored event as one element whose attributes are its non-NULL fields; no row for an
-    ''' unknown ID.
+    ''' The stored event, or every event for a NULL @EventID, as one element a row whose attributes
+    ''' are its non-NULL fields; no row for an unknown ID.
     ''' </summary>
     Private Function GetEventXml(ByVal Arguments As Dictionary(Of String, Parameter), ByVal Results As Reply) As Integer
         Dim Rows As New List(Of Object())
-        Dim Fields As Dictionary(Of String, Object) = Nothing
+        Dim ID As Object = Argument(Arguments, "EventID")
         SyncLock Events
-            If Events.TryGetValue(CInt(Argument(Arguments, "EventID")), Fields) Then
+            For Each Fields As Dictionary(Of String, Object) In Events.Where(Function(Entry) ID Is DBNull.Value OrElse Entry.Key = CInt(ID)).Select(Function(Entry) Entry.Value)
                 Dim Element As New XElement("SystemEvent", Fields.Where(Function(Field) Field.Value IsNot DBNull.Value).Select(Function(Field) New XAttribute(Field.Key, Field.Value)))
                 Rows.Add(New Object() {Element.ToString()})
-            End If
+            Next
         End SyncLock
         Results.Rows({"SystemEvent"}, {TextType}, Rows)
         Return 0
