@@ -112,7 +112,7 @@ Public Class General
 	Public Shared Function Base64Encode(ByVal UnEncodedString As String) As String
 		Dim encodedString As String = Nothing
 		Try
-			encodedString = Convert.ToBase64String(System.Text.Encoding.ASCII.GetBytes(UnEncodedString))
+			encodedString = Convert.ToBase64String(System.Text.Encoding.UTF8.GetBytes(UnEncodedString))
 		Catch ex As ArgumentNullException
 			encodedString = Nothing
 		Catch ex As System.Text.EncoderFallbackException
@@ -227,7 +227,7 @@ Public Class General
 	Public Shared Function GetUserAgent() As String
 		'' Shortening of UA String
 
-		Dim UAFull As String = HttpContext.Current.Request.ServerVariables("http_user_agent")
+		Dim UAFull As String = If(HttpContext.Current.Request.ServerVariables("http_user_agent"), "")
 		Dim DBUA As String = ""
 		Dim oSProc As StoredProc
 		Dim dtRes As DataTable
@@ -299,14 +299,13 @@ Public Class General
 
 		Dim strQueryString As String = HttpContext.Current.Request.Url.AbsoluteUri
 		strQueryString = strQueryString.Substring(strQueryString.LastIndexOf("?") + 1)
-		strQueryString = strQueryString.ToUpper()
 		Key = Key.ToUpper()
 
 		V = strQueryString.Split(New [Char]() {"&"c})
 
 		For i = 0 To V.Length - 1
 			If V(i).IndexOf("=") > -1 AndAlso V(i).ToString.ToUpper.Substring(0, V(i).ToString.ToUpper.IndexOf("=")) = Key.ToUpper Then
-				RetrieveValue = V(i).Substring(V(i).IndexOf("=") + 1)
+				RetrieveValue = HttpUtility.UrlDecode(V(i).Substring(V(i).IndexOf("=") + 1))
 			End If
 		Next
 

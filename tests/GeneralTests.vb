@@ -28,6 +28,7 @@ Public Class GeneralTests
         Assert.Equal("aGVsbG8=", General.Base64Encode("hello"))
         Assert.Equal("hello", General.Base64Decode("aGVsbG8="))
         Assert.Null(General.Base64Decode("not base64!"))
+        Assert.Equal("café", General.Base64Decode(General.Base64Encode("café")))
     End Sub
 
     <Fact>

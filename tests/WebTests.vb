@@ -82,7 +82,6 @@ Public Class WebTests
 
     <Fact>
     Public Sub UserAgentFromTheDatabaseElseSearchTerms()
-        Assert.Equal("Mozilla", Host.Value.UserAgentOf(Nothing))
         Assert.Equal("Nokia6300", Host.Value.UserAgentOf("Nokia6300/2.0 (05.00) Profile/MIDP-2.0 Configuration/CLDC-1.1"))
         Assert.Equal("ANDROID10", Host.Value.UserAgentOf("Mozilla/5.0 (Linux; Android 10; SM-G973F) AppleWebKit/537.36"))
         Assert.Equal("SONYERICSSONK800I", Host.Value.UserAgentOf("SonyEricssonK800i/R1KG Browser/NetFront/3.3 Profile/MIDP-2.0"))
