@@ -20,32 +20,34 @@ Public Class EmailLibrary
         ' sent. Credentials are always set, even when UserName is empty. Port and SSL are not set
         ' here, so SmtpClient's defaults apply.
         Try
-            Dim MailObj As New MailMessage()
-            Dim SmtpClient As New SmtpClient
+            ' Disposing the message, its attachments (which Mono's MailMessage.Dispose leaves open)
+            ' and the client closes the attachment files and the connection.
+            Using MailObj As New MailMessage(), MailAttachments As AttachmentCollection = MailObj.Attachments, SmtpClient As New SmtpClient
 
-            MailObj.To.Add(MailTo)
+                MailObj.To.Add(MailTo)
 
-            If MailCC IsNot Nothing AndAlso MailCC <> "" Then MailObj.CC.Add(MailCC)
-            MailObj.From = New MailAddress(MailFrom)
-            MailObj.Subject = MailSubject
-            MailObj.Body = MailMessage
-            MailObj.IsBodyHtml = IsHTML
+                If MailCC IsNot Nothing AndAlso MailCC <> "" Then MailObj.CC.Add(MailCC)
+                MailObj.From = New MailAddress(MailFrom)
+                MailObj.Subject = MailSubject
+                MailObj.Body = MailMessage
+                MailObj.IsBodyHtml = IsHTML
 
-            If Attachments IsNot Nothing Then
-                For Each Attachment As String In Attachments
-                    MailObj.Attachments.Add(New Attachment(Attachment))
-                Next
-            End If
+                If Attachments IsNot Nothing Then
+                    For Each Attachment As String In Attachments
+                        MailObj.Attachments.Add(New Attachment(Attachment))
+                    Next
+                End If
 
-            SmtpClient.Host = SMTPServer
-            SmtpClient.Credentials = New System.Net.NetworkCredential(UserName, Password)
-            SmtpClient.Send(MailObj)
+                SmtpClient.Host = SMTPServer
+                SmtpClient.Credentials = New System.Net.NetworkCredential(UserName, Password)
+                SmtpClient.Send(MailObj)
 
-            Return True
+                Return True
+            End Using
         Catch ex As Exception
-            ' ErrorMessage receives only the outermost message. Because the catch always rethrows,
-            ' this function never returns False, and callers see failures as exceptions. The loop
-            ' walks ex down the chain, so the exception rethrown is the innermost one.
+            ' ErrorMessage receives the outermost message followed by each inner exception. Because
+            ' the catch always rethrows the exception caught, this function never returns False,
+            ' and callers see failures as exceptions.
             Dim InnerError As String = ""
             ErrorMessage = ex.Message
             While Not ex.InnerException Is Nothing
@@ -53,8 +55,9 @@ Public Class EmailLibrary
                 InnerError &= ex.InnerException.ToString
                 ex = ex.InnerException
             End While
+            ErrorMessage &= InnerError
 
-            Throw (ex)
+            Throw
         End Try
     End Function
 

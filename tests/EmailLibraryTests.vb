@@ -31,6 +31,8 @@ Public Class EmailLibraryTests
         Assert.Contains("text/html", Mail)
         Assert.Contains("filename=" & Path.GetFileName(Attachment), Mail)
         Assert.Contains(Convert.ToBase64String(Text.Encoding.ASCII.GetBytes("attached text")), Mail)
+        ' The attachment file is closed again once the mail is sent.
+        File.WriteAllText(Attachment, "sent")
 
         Assert.Throws(Of FormatException)(Function() EmailLibrary.SendMail("not an address", "from@example.com", "Bad", "Body", "127.0.0.1", ErrorMessage, "", ""))
         Assert.False(String.IsNullOrEmpty(ErrorMessage))
