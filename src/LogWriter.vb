@@ -108,9 +108,27 @@ Public Class LogWriter
                 msg = New Message(LogDetails, New BinaryMessageFormatter)
                 msg.Recoverable = True ' make the messages recoverable
 
-                ' Send message to queue
-                logQueue.Send(msg, "LogDetails_" & Now.ToFileTime.ToString)
-                logQueue.Close()
+                ' Send message to queue; a failure is notified like one opening the queue, and the
+                ' queue is closed either way
+                Try
+                    logQueue.Send(msg, "LogDetails_" & Now.ToFileTime.ToString)
+                Catch ex As Exception
+                    If SendFailureNotification Then
+                        Dim Notification As String = GetConfigurationSetting("NotificationAddresses")
+                        If Not Notification Is Nothing Then
+                            Dim MsgQueueSendError As New LogWriter.ErrorDetails
+                            MsgQueueSendError.Type = ErrorType.Error
+                            MsgQueueSendError.Summary = "Error sending to the message queue"
+                            MsgQueueSendError.Description = "There was an error sending to the message queue at '" & MessageQueuePath & "'"
+                            MsgQueueSendError.ComponentName = "LogWriter"
+                            MsgQueueSendError.StackTrace = ex.Message & ex.StackTrace
+
+                            EmailNotification(MsgQueueSendError, Notification)
+                        End If
+                    End If
+                Finally
+                    logQueue.Close()
+                End Try
                 logQueue = Nothing
             End If
         End If
@@ -137,7 +155,7 @@ Public Class LogWriter
         ' Send Email
         Dim AllEventDetails As String = ""
         Dim oMailMessage As MailMessage
-        Dim MailClient As SmtpClient
+        Dim MailClient As SmtpClient = Nothing
         Dim SmtpServer As String
         Dim messageSender As String
         Dim detailsType As Type
@@ -214,6 +232,9 @@ Public Class LogWriter
                 End If
             End If
 
+            ' Disposing releases the connection and the message's resources
+            If Not MailClient Is Nothing Then MailClient.Dispose()
+            If Not oMailMessage Is Nothing Then oMailMessage.Dispose()
             MailClient = Nothing
             oMailMessage = Nothing
         End If

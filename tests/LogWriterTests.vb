@@ -54,6 +54,17 @@ Public Class LogWriterTests
     End Sub
 
     <Fact>
+    Public Sub FailedSendIsMailedNotThrown()
+        Dim Name As String = Guid.NewGuid().ToString()
+        Dim Details As New LogWriter.EventDetails()
+        Details.Type = LogWriter.EventType.Info
+        Details.Summary = "Unsent " & Name
+        ' The broker refuses a queue name of over 255 characters when the message is sent.
+        LogWriter.LogEvent(Details, False, True, ".\private$\" & Name & New String("q"c, 300))
+        Assert.Contains("Error sending to the message queue", EmailLibraryTests.MailContaining(Name))
+    End Sub
+
+    <Fact>
     Public Sub MessagingErrorKeepsItsMessageId()
         Dim Summary As String = "Messaging " & Guid.NewGuid().ToString()
         Dim Details As New MessagingError()
