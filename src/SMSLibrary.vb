@@ -5,10 +5,13 @@ Imports System.Xml
 
 
 Public Class SMSLibrary
+    ' The time, in ten-thousandths of a second, that the last file name used.
+    Private Shared LastNameTime As Long = 0
+
     ''' <summary>
     ''' Writes one XML request file into the pickup folder per call. The name combines schedule
-    ''' time, campaign ID and the current time to a ten-thousandth of a second, so repeat calls get
-    ''' distinct names; a same-named file is overwritten.
+    ''' time, campaign ID and the current time to a ten-thousandth of a second, taken later than
+    ''' the last name's when the clock has not moved on, so repeat calls get distinct names.
     ''' </summary>
     Public Shared Sub SendSMS(ByVal CampaignID As Long, ByVal HermesFolder As String, ByVal MSISDNList As List(Of String), ByVal Message As String, ByVal VendorName As String, ByVal ScheduleDateTime As DateTime)
 
@@ -28,9 +31,15 @@ Public Class SMSLibrary
         'Handle Creation of XML Writer
         Dim XMLOutput As XmlWriter
         Dim MSISDN As String
+        Dim NameTime As Long = Now.Ticks \ 1000
+
+        SyncLock GetType(SMSLibrary)
+            If NameTime <= LastNameTime Then NameTime = LastNameTime + 1
+            LastNameTime = NameTime
+        End SyncLock
 
         'Utilize the XML Writer with Proper Settings Saving to the HermesFolder Given
-        XMLOutput = XmlWriter.Create(HermesFolder & "s_IMSUK_" & ScheduleDateTime.ToString("yyyyMMddHHmmss") & "_" & CampaignID & "_" & Now.ToString("yyyyMMddHHmmssffff") & ".xml", FileWriter)
+        XMLOutput = XmlWriter.Create(HermesFolder & "s_IMSUK_" & ScheduleDateTime.ToString("yyyyMMddHHmmss") & "_" & CampaignID & "_" & New DateTime(NameTime * 1000).ToString("yyyyMMddHHmmssffff") & ".xml", FileWriter)
         ' Disposing the writer flushes and closes the file even when a write throws.
         Using XMLOutput
 
