@@ -101,11 +101,11 @@ Public Class XMLLibrary
                         Output = CLng(Node.Attributes.ItemOf(AttributeName).Value)
                     Else
                         'It Was Blank, so set it to Zero Here:
-                        Output = 0
+                        Output = 0L
                     End If
                 Catch
                     'It Was Blank, so set it to Zero Here:
-                    Output = 0
+                    Output = 0L
                 End Try
         End Select
 
@@ -198,11 +198,11 @@ Public Class XMLLibrary
                         Output = CLng(Replace(Node.SelectSingleNode(XPath).InnerText, ",", ""))
                     Else
                         'It Was Blank, so set it to Zero Here:
-                        Output = 0
+                        Output = 0L
                     End If
                 Catch
                     'It Was Blank, so set it to Zero Here:
-                    Output = 0
+                    Output = 0L
                 End Try
         End Select
 
