@@ -59,7 +59,6 @@ Public Class DatabaseLibrary
             Try
                 If Me.InitializeProcedure Then
 
-                    dataSet = New DataSet()
                     dataSet = Database.ExecuteDataSet(Me.Command)
 
                 End If
@@ -79,8 +78,6 @@ Public Class DatabaseLibrary
             Dim dataTable As DataTable = Nothing
             Try
                 If Me.InitializeProcedure Then
-
-                    dataTable = New DataTable()
 
                     ' A TableIndex beyond the returned tables throws IndexOutOfRangeException,
                     ' which is not caught here; the Finally still runs.
@@ -147,21 +144,21 @@ Public Class DatabaseLibrary
         End Function
 
         Public Overridable Function ExecuteXMLReader() As String
-            Dim XMLSieve As System.Xml.XmlReader = Nothing
+            Dim MyXMLReader As System.Xml.XmlReader = Nothing
             Dim Result As String = ""
             Try
                 If Me.InitializeProcedure Then
-                    XMLSieve = Me.Database.ExecuteXmlReader(Me.Command)
+                    MyXMLReader = Me.Database.ExecuteXmlReader(Me.Command)
 
                     ' ReadOuterXml moves on to the next element itself, so every element is joined,
                     ' as the Transaction version joins all rows.
-                    XMLSieve.Read()
-                    Do While Not XMLSieve.EOF
-                        Result = Result & XMLSieve.ReadOuterXml
+                    MyXMLReader.Read()
+                    Do While Not MyXMLReader.EOF
+                        Result = Result & MyXMLReader.ReadOuterXml
                     Loop
 
-                    XMLSieve.Close()
-                    XMLSieve = Nothing
+                    MyXMLReader.Close()
+                    MyXMLReader = Nothing
                 End If
             Catch ex As NullReferenceException
                 Result = ""
@@ -172,7 +169,7 @@ Public Class DatabaseLibrary
 
                 ' The reader leaves the command's connection open, so both are closed here, also
                 ' after an error.
-                If Not XMLSieve Is Nothing Then XMLSieve.Close()
+                If Not MyXMLReader Is Nothing Then MyXMLReader.Close()
                 If Not Me.Command Is Nothing AndAlso Not Me.Command.Connection Is Nothing Then Me.Command.Connection.Close()
                 Me.UninitializeProcedure()
 
@@ -266,17 +263,17 @@ Public Class DatabaseLibrary
         Public Function AddParameter(ByVal ParameterName As String, Optional ByVal Type As System.Data.DbType = DbType.String, Optional ByVal Size As Integer = 50, Optional ByVal Direction As SyveNex.DatabaseLibrary.ParameterDirection = ParameterDirection.Input) As Boolean
             Dim Result As Boolean = False
 
-            Dim SparkParam As System.Data.Common.DbParameter
+            Dim Param As System.Data.Common.DbParameter
 
-            SparkParam = New System.Data.SqlClient.SqlParameter()
+            Param = New System.Data.SqlClient.SqlParameter()
 
-            SparkParam.ParameterName = ParameterName
-            SparkParam.Value = DBNull.Value
-            SparkParam.DbType = Type
-            SparkParam.Size = Size
-            SparkParam.Direction = Direction
+            Param.ParameterName = ParameterName
+            Param.Value = DBNull.Value
+            Param.DbType = Type
+            Param.Size = Size
+            Param.Direction = Direction
 
-            Result = Me.AddParameter(SparkParam)
+            Result = Me.AddParameter(Param)
 
             Return Result
         End Function
@@ -288,29 +285,29 @@ Public Class DatabaseLibrary
         Public Function AddParameter(ByVal ParameterName As String, ByVal ParameterValue As String, Optional ByVal UseUnicode As Boolean = False, Optional ByVal UseFixedLength As Boolean = False, Optional ByVal Direction As SyveNex.DatabaseLibrary.ParameterDirection = ParameterDirection.Input) As Boolean
             Dim Result As Boolean = False
 
-            Dim SparkParam As System.Data.Common.DbParameter
+            Dim Param As System.Data.Common.DbParameter
 
-            SparkParam = New System.Data.SqlClient.SqlParameter()
+            Param = New System.Data.SqlClient.SqlParameter()
 
-            SparkParam.ParameterName = ParameterName
-            SparkParam.Value = ParameterValue
-            SparkParam.Direction = Direction
+            Param.ParameterName = ParameterName
+            Param.Value = ParameterValue
+            Param.Direction = Direction
 
             If UseUnicode Then
                 If UseFixedLength Then
-                    SparkParam.DbType = DbType.StringFixedLength
+                    Param.DbType = DbType.StringFixedLength
                 Else
-                    SparkParam.DbType = DbType.String
+                    Param.DbType = DbType.String
                 End If
             Else
                 If UseFixedLength Then
-                    SparkParam.DbType = DbType.AnsiStringFixedLength
+                    Param.DbType = DbType.AnsiStringFixedLength
                 Else
-                    SparkParam.DbType = DbType.AnsiString
+                    Param.DbType = DbType.AnsiString
                 End If
             End If
 
-            Result = Me.AddParameter(SparkParam)
+            Result = Me.AddParameter(Param)
 
             Return Result
         End Function
@@ -318,16 +315,16 @@ Public Class DatabaseLibrary
         Public Function AddParameter(ByVal ParameterName As String, ByVal ParameterValue As Decimal, Optional ByVal Direction As SyveNex.DatabaseLibrary.ParameterDirection = ParameterDirection.Input) As Boolean
             Dim Result As Boolean = False
 
-            Dim SparkParam As System.Data.Common.DbParameter
+            Dim Param As System.Data.Common.DbParameter
 
-            SparkParam = New System.Data.SqlClient.SqlParameter()
+            Param = New System.Data.SqlClient.SqlParameter()
 
-            SparkParam.ParameterName = ParameterName
-            SparkParam.Value = ParameterValue
-            SparkParam.DbType = DbType.Decimal
-            SparkParam.Direction = Direction
+            Param.ParameterName = ParameterName
+            Param.Value = ParameterValue
+            Param.DbType = DbType.Decimal
+            Param.Direction = Direction
 
-            Result = Me.AddParameter(SparkParam)
+            Result = Me.AddParameter(Param)
 
             Return Result
         End Function
@@ -335,16 +332,16 @@ Public Class DatabaseLibrary
         Public Function AddParameter(ByVal ParameterName As String, ByVal ParameterValue As Int16, Optional ByVal Direction As SyveNex.DatabaseLibrary.ParameterDirection = ParameterDirection.Input) As Boolean
             Dim Result As Boolean = False
 
-            Dim SparkParam As System.Data.Common.DbParameter
+            Dim Param As System.Data.Common.DbParameter
 
-            SparkParam = New System.Data.SqlClient.SqlParameter()
+            Param = New System.Data.SqlClient.SqlParameter()
 
-            SparkParam.ParameterName = ParameterName
-            SparkParam.Value = ParameterValue
-            SparkParam.DbType = DbType.Int16
-            SparkParam.Direction = Direction
+            Param.ParameterName = ParameterName
+            Param.Value = ParameterValue
+            Param.DbType = DbType.Int16
+            Param.Direction = Direction
 
-            Result = Me.AddParameter(SparkParam)
+            Result = Me.AddParameter(Param)
 
             Return Result
         End Function
@@ -352,16 +349,16 @@ Public Class DatabaseLibrary
         Public Function AddParameter(ByVal ParameterName As String, ByVal ParameterValue As Int32, Optional ByVal Direction As SyveNex.DatabaseLibrary.ParameterDirection = ParameterDirection.Input) As Boolean
             Dim Result As Boolean = False
 
-            Dim SparkParam As System.Data.Common.DbParameter
+            Dim Param As System.Data.Common.DbParameter
 
-            SparkParam = New System.Data.SqlClient.SqlParameter()
+            Param = New System.Data.SqlClient.SqlParameter()
 
-            SparkParam.ParameterName = ParameterName
-            SparkParam.Value = ParameterValue
-            SparkParam.DbType = DbType.Int32
-            SparkParam.Direction = Direction
+            Param.ParameterName = ParameterName
+            Param.Value = ParameterValue
+            Param.DbType = DbType.Int32
+            Param.Direction = Direction
 
-            Result = Me.AddParameter(SparkParam)
+            Result = Me.AddParameter(Param)
 
             Return Result
         End Function
@@ -369,16 +366,16 @@ Public Class DatabaseLibrary
         Public Function AddParameter(ByVal ParameterName As String, ByVal ParameterValue As Int64, Optional ByVal Direction As SyveNex.DatabaseLibrary.ParameterDirection = ParameterDirection.Input) As Boolean
             Dim Result As Boolean = False
 
-            Dim SparkParam As System.Data.Common.DbParameter
+            Dim Param As System.Data.Common.DbParameter
 
-            SparkParam = New System.Data.SqlClient.SqlParameter()
+            Param = New System.Data.SqlClient.SqlParameter()
 
-            SparkParam.ParameterName = ParameterName
-            SparkParam.Value = ParameterValue
-            SparkParam.DbType = DbType.Int64
-            SparkParam.Direction = Direction
+            Param.ParameterName = ParameterName
+            Param.Value = ParameterValue
+            Param.DbType = DbType.Int64
+            Param.Direction = Direction
 
-            Result = Me.AddParameter(SparkParam)
+            Result = Me.AddParameter(Param)
 
             Return Result
         End Function
@@ -386,16 +383,16 @@ Public Class DatabaseLibrary
         Public Function AddParameter(ByVal ParameterName As String, ByVal ParameterValue As Guid, Optional ByVal Direction As SyveNex.DatabaseLibrary.ParameterDirection = ParameterDirection.Input) As Boolean
             Dim Result As Boolean = False
 
-            Dim SparkParam As System.Data.Common.DbParameter
+            Dim Param As System.Data.Common.DbParameter
 
-            SparkParam = New System.Data.SqlClient.SqlParameter()
+            Param = New System.Data.SqlClient.SqlParameter()
 
-            SparkParam.ParameterName = ParameterName
-            SparkParam.Value = ParameterValue
-            SparkParam.DbType = DbType.Guid
-            SparkParam.Direction = Direction
+            Param.ParameterName = ParameterName
+            Param.Value = ParameterValue
+            Param.DbType = DbType.Guid
+            Param.Direction = Direction
 
-            Result = Me.AddParameter(SparkParam)
+            Result = Me.AddParameter(Param)
 
             Return Result
         End Function
@@ -407,16 +404,16 @@ Public Class DatabaseLibrary
         Public Function AddParameter(ByVal ParameterName As String, ByVal ParameterValue As DateTime, Optional ByVal Direction As SyveNex.DatabaseLibrary.ParameterDirection = ParameterDirection.Input) As Boolean
             Dim Result As Boolean = False
 
-            Dim SparkParam As System.Data.Common.DbParameter
+            Dim Param As System.Data.Common.DbParameter
 
-            SparkParam = New System.Data.SqlClient.SqlParameter()
+            Param = New System.Data.SqlClient.SqlParameter()
 
-            SparkParam.ParameterName = ParameterName
-            SparkParam.Value = ParameterValue
-            SparkParam.DbType = DbType.DateTime
-            SparkParam.Direction = Direction
+            Param.ParameterName = ParameterName
+            Param.Value = ParameterValue
+            Param.DbType = DbType.DateTime
+            Param.Direction = Direction
 
-            Result = Me.AddParameter(SparkParam)
+            Result = Me.AddParameter(Param)
 
             Return Result
         End Function
@@ -424,16 +421,16 @@ Public Class DatabaseLibrary
         Public Function AddParameter(ByVal ParameterName As String, ByVal ParameterValue As Boolean, Optional ByVal Direction As SyveNex.DatabaseLibrary.ParameterDirection = ParameterDirection.Input) As Boolean
             Dim Result As Boolean = False
 
-            Dim SparkParam As System.Data.Common.DbParameter
+            Dim Param As System.Data.Common.DbParameter
 
-            SparkParam = New System.Data.SqlClient.SqlParameter()
+            Param = New System.Data.SqlClient.SqlParameter()
 
-            SparkParam.ParameterName = ParameterName
-            SparkParam.Value = ParameterValue
-            SparkParam.DbType = DbType.Boolean
-            SparkParam.Direction = Direction
+            Param.ParameterName = ParameterName
+            Param.Value = ParameterValue
+            Param.DbType = DbType.Boolean
+            Param.Direction = Direction
 
-            Result = Me.AddParameter(SparkParam)
+            Result = Me.AddParameter(Param)
 
             Return Result
         End Function
