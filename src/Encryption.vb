@@ -12,8 +12,6 @@ Public Class Encryption
         Dim AESProvider As New AesCryptoServiceProvider()
         Dim oOutputStream As New MemoryStream
         Dim oCrStream As CryptoStream
-        Dim btOutput() As Byte
-        Dim btInitVector() As Byte
         Dim btMsg() As Byte
         Dim btFinal() As Byte
         Dim sFinal As String = ""
@@ -63,7 +61,7 @@ Public Class Encryption
         Dim btInput() As Byte
         Dim btInitVector(0 To 15) As Byte
 
-        Dim btOutput() As Byte
+        Dim btCipherText() As Byte
         Dim sFinal As String = ""
         Try
 
@@ -71,9 +69,9 @@ Public Class Encryption
 
             ' An upper bound of Length - 17 gives Length - 16 elements, so a 32-byte input leaves
             ' 16 bytes of ciphertext.
-            ReDim btOutput(btInput.Length - 17)
+            ReDim btCipherText(btInput.Length - 17)
             Array.Copy(btInput, btInput.Length - 16, btInitVector, 0, 16)
-            Array.Copy(btInput, btOutput, btInput.Length - 16)
+            Array.Copy(btInput, btCipherText, btInput.Length - 16)
 
             AESProvider.Key = UTF8Encoding.UTF8.GetBytes(Key)
             AESProvider.Mode = CipherMode.CBC
@@ -83,7 +81,7 @@ Public Class Encryption
 
             oCrStream = New CryptoStream(oOutputStream, AESProvider.CreateDecryptor, CryptoStreamMode.Write)
 
-            oCrStream.Write(btOutput, 0, btOutput.Length)
+            oCrStream.Write(btCipherText, 0, btCipherText.Length)
             oCrStream.FlushFinalBlock()
             sFinal = UTF8Encoding.UTF8.GetString(oOutputStream.ToArray)
             oCrStream.Close()
@@ -101,19 +99,17 @@ Public Class Encryption
     ''' </param>
     ''' <returns>Encrypted string</returns>
     Public Shared Function MD5Encrypt(ByVal InputText As String, ByVal IncludeHyphens As Boolean)
-        Dim HashTable() As Byte
+        Dim Hash() As Byte
         Dim Output As String
         Dim DataBuilder As New StringBuilder
 
         Output = ""
         Try
-            HashTable = MD5.Create().ComputeHash(UTF8Encoding.UTF8.GetBytes(InputText))
+            Hash = MD5.Create().ComputeHash(UTF8Encoding.UTF8.GetBytes(InputText))
 
-            DataBuilder = New StringBuilder()
-
-            For i As Integer = 0 To HashTable.Length - 1
-                DataBuilder.Append(HashTable(i).ToString("x2"))
-                If IncludeHyphens AndAlso i < HashTable.Length - 1 Then
+            For i As Integer = 0 To Hash.Length - 1
+                DataBuilder.Append(Hash(i).ToString("x2"))
+                If IncludeHyphens AndAlso i < Hash.Length - 1 Then
                     DataBuilder.Append("-")
                 End If
             Next
