@@ -8,9 +8,6 @@ Public Class ZipLibrary
     'Define the Add Stream Process Function to Call
     Public Shared Function InsertIntoZipFile(ByVal InputFiles As List(Of String), ByVal OutputFolder As String, ByVal ZipName As String, Optional ByVal Password As String = "") As Boolean
 
-        'Get the Length of the System Folder
-        Dim SystemFolderLen As Integer = OutputFolder.Length + If(OutputFolder.EndsWith("\"), 0, 1)
-
         ' OutputFolder is joined directly to ZipName, so it must end with a separator. An existing
         ' archive of the same name is overwritten.
         Dim OutputStream As FileStream = File.Create(OutputFolder & ZipName & ".zip")
