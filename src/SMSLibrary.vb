@@ -16,11 +16,11 @@ Public Class SMSLibrary
     Public Shared Sub SendSMS(ByVal CampaignID As Long, ByVal HermesFolder As String, ByVal MSISDNList As List(Of String), ByVal Message As String, ByVal VendorName As String, ByVal ScheduleDateTime As DateTime)
 
         'Handle Creation of XML Settings
-        Dim FileWriter As XmlWriterSettings
+        Dim WriterSettings As XmlWriterSettings
 
         'Create the XML Object and initialize its settings
-        FileWriter = New XmlWriterSettings
-        FileWriter.Indent = True
+        WriterSettings = New XmlWriterSettings
+        WriterSettings.Indent = True
 
         'Utilize an Output Path
         If HermesFolder.EndsWith("\") = False Then
@@ -39,7 +39,7 @@ Public Class SMSLibrary
         End SyncLock
 
         'Utilize the XML Writer with Proper Settings Saving to the HermesFolder Given
-        XMLOutput = XmlWriter.Create(HermesFolder & "s_IMSUK_" & ScheduleDateTime.ToString("yyyyMMddHHmmss") & "_" & CampaignID & "_" & New DateTime(NameTime * 1000).ToString("yyyyMMddHHmmssffff") & ".xml", FileWriter)
+        XMLOutput = XmlWriter.Create(HermesFolder & "s_IMSUK_" & ScheduleDateTime.ToString("yyyyMMddHHmmss") & "_" & CampaignID & "_" & New DateTime(NameTime * 1000).ToString("yyyyMMddHHmmssffff") & ".xml", WriterSettings)
         ' Disposing the writer flushes and closes the file even when a write throws.
         Using XMLOutput
 
