@@ -29,14 +29,14 @@ Public Class XMLLibrary
                     ' Node.Attributes is Nothing for non-element nodes; the resulting exception is
                     ' caught and yields "".
                     If Node.Attributes.ItemOf(AttributeName) IsNot Nothing Then
-                        Output = New [String](Node.Attributes.ItemOf(AttributeName).Value)
+                        Output = Node.Attributes.ItemOf(AttributeName).Value
                     Else
-                        Output = New [String]("")
+                        Output = ""
                     End If
 
                 Catch
                     'It Was Blank, so set it to Blank Here:
-                    Output = New [String]("")
+                    Output = ""
                 End Try
 
                 'Handle the Integer Portion Here
@@ -44,10 +44,6 @@ Public Class XMLLibrary
                 ' IsNumeric accepts text CInt cannot hold, e.g. "3000000000"; the overflow is
                 ' caught and gives 0. Fractions are rounded, so "12.6" gives 13.
                 Try
-                    'Create the Integer
-                    Dim first As Integer = New Integer()
-                    Output = first
-
                     'Check if the Node and AttributeName Exist or not
                     If Node.Attributes.ItemOf(AttributeName) IsNot Nothing AndAlso IsNumeric(Node.Attributes.ItemOf(AttributeName).Value) = True Then
                         'Now Set it from the Node
@@ -63,7 +59,6 @@ Public Class XMLLibrary
 
                 'Handle the Date/Time Here
             Case XMLDataType.[DateTime]
-                Dim value1 As DateTime
                 ' IsDate and CDate follow the current culture, so "03/04/2020" can read as March
                 ' or April depending on the thread.
                 Try
@@ -71,30 +66,20 @@ Public Class XMLLibrary
                     If Node.Attributes.ItemOf(AttributeName) IsNot Nothing AndAlso IsDate(Node.Attributes.ItemOf(AttributeName).Value) = True Then
 
                         'Set the Value Here
-                        value1 = CDate(Node.Attributes.ItemOf(AttributeName).Value)
                         ' Rebuilding from Ticks leaves the Kind Unspecified.
-                        Dim value As New DateTime(value1.Ticks)
-                        Output = value
+                        Output = New DateTime(CDate(Node.Attributes.ItemOf(AttributeName).Value).Ticks)
 
                     Else
                         ' The date literal is always 1 Jan 1900, whatever the culture.
-                        Dim value As DateTime = #1/1/1900#
-                        value1 = New DateTime(value.Ticks)
-                        Output = value1
+                        Output = #1/1/1900#
                     End If
                 Catch
-                    Dim value As DateTime = #1/1/1900#
-                    value1 = New DateTime(value.Ticks)
-                    Output = value1
+                    Output = #1/1/1900#
                 End Try
 
                 'Handle the Long Integer Here
             Case XMLDataType.Long
                 Try
-                    'Create the Long Integer
-                    Dim first As Long = New Long()
-                    Output = first
-
                     'Check if the Node and AttributeName Exist or not
                     If Node.Attributes.ItemOf(AttributeName) IsNot Nothing AndAlso IsNumeric(Node.Attributes.ItemOf(AttributeName).Value) = True Then
                         'Now Set it from the Node
@@ -131,21 +116,18 @@ Public Class XMLLibrary
                     'Now Check that the Node.SelectSingleNode(XPath) isnt Nothing and its InnerText isnt Nothing
                     If Node.SelectSingleNode(XPath) IsNot Nothing AndAlso Node.SelectSingleNode(XPath).InnerText IsNot Nothing Then
                         'Now Set it from the Node
-                        Output = New [String](Node.SelectSingleNode(XPath).InnerText)
+                        Output = Node.SelectSingleNode(XPath).InnerText
                     Else
                         'It Was Blank, so set it to Blank Here:
-                        Output = New [String]("")
+                        Output = ""
                     End If
                 Catch
                     'It Was Blank, so set it to Blank Here:
-                    Output = New [String]("")
+                    Output = ""
                 End Try
 
                 'Handle the Integer Portion Here
             Case XMLDataType.[Integer]
-                'Create the Integer
-                Dim first As Integer = New Integer()
-                Output = first
                 ' Commas are removed before conversion, so "1,234" gives 1234. Values outside
                 ' Integer range are caught and give 0.
                 Try
@@ -164,32 +146,22 @@ Public Class XMLLibrary
 
                 'Handle the Date/Time Here
             Case XMLDataType.[DateTime]
-                Dim value1 As DateTime
                 Try
                     'Now Check that the Node.SelectSingleNode(XPath) isnt Nothing and its InnerText is a Date
                     If Node.SelectSingleNode(XPath) IsNot Nothing AndAlso Node.SelectSingleNode(XPath).InnerText IsNot Nothing AndAlso IsDate(Node.SelectSingleNode(XPath).InnerText) = True Then
                         'Now Set it from the Node
-                        Dim value As DateTime = CDate(Node.SelectSingleNode(XPath).InnerText)
-                        value1 = New DateTime(value.Ticks)
-                        Output = value1
+                        Output = New DateTime(CDate(Node.SelectSingleNode(XPath).InnerText).Ticks)
                     Else
                         'It Was Blank, so set it to the Default Date Here:
-                        Dim value As DateTime = #1/1/1900#
-                        value1 = New DateTime(value.Ticks)
-                        Output = value1
+                        Output = #1/1/1900#
                     End If
                 Catch
                     'It Was Blank, so set it to the Default Date Here:
-                    Dim value As DateTime = #1/1/1900#
-                    value1 = New DateTime(value.Ticks)
-                    Output = value1
+                    Output = #1/1/1900#
                 End Try
 
                 'Handle the Long Integer Here
             Case XMLDataType.Long
-                'Create the Long Integer
-                Dim first As Long = New Long()
-                Output = first
                 ' Values outside Long range are caught and give 0.
                 Try
                     'Now Check that the Node.SelectSingleNode(XPath) isnt Nothing and its InnerText is Numeric
