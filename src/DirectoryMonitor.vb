@@ -179,7 +179,7 @@ Public Class DirectoryMonitor
             'if after all that theres still no files in our list then there are no files in our directory so move on
             If CurrentDetail.FileList.Count > 0 Then
                 'call our process and remove the file from the list
-                Me.Process.Invoke(CurrentDetail.FileList.Take(1).First.FullName, Me.ThreadID)
+                Me.Process.Invoke(CurrentDetail.FileList(0).FullName, Me.ThreadID)
                 ' The file leaves the queue only after Process returns for it.
                 CurrentDetail.FileList.RemoveAt(0)
             End If
