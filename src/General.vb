@@ -269,7 +269,7 @@ Public Class General
 		MatchSearchTerm = ""
 
 		For Each SearchTerm In UASearchTerms.Split(",")
-			If FullUA.ToUpper.IndexOf(SearchTerm) > -1 Then
+			If FullUA.IndexOf(SearchTerm) > -1 Then
 				MatchSearchTerm = SearchTerm
 				Exit For
 			End If
@@ -284,7 +284,7 @@ Public Class General
 			FullUA = FullUA & "/"
 			FullUA = FullUA.Substring(FullUA.IndexOf(MatchSearchTerm), FullUA.Length - FullUA.IndexOf(MatchSearchTerm))
 			ptn_RegEx = Regex.Match(FullUA, "[\;\:\/\(\)\[\]\\]")
-			ShortUA = FullUA.Substring(0, FullUA.IndexOf(ptn_RegEx.Value.ToString))
+			ShortUA = FullUA.Substring(0, FullUA.IndexOf(ptn_RegEx.Value))
 		End If
 
 		ShortUA = ShortUA.Trim(".", ",")
@@ -304,7 +304,7 @@ Public Class General
 		V = strQueryString.Split(New [Char]() {"&"c})
 
 		For i = 0 To V.Length - 1
-			If V(i).IndexOf("=") > -1 AndAlso V(i).ToString.ToUpper.Substring(0, V(i).ToString.ToUpper.IndexOf("=")) = Key.ToUpper Then
+			If V(i).IndexOf("=") > -1 AndAlso V(i).ToUpper.Substring(0, V(i).ToUpper.IndexOf("=")) = Key Then
 				RetrieveValue = HttpUtility.UrlDecode(V(i).Substring(V(i).IndexOf("=") + 1))
 			End If
 		Next
