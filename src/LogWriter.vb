@@ -175,7 +175,6 @@ Public Class LogWriter
             If Not oMailMessage Is Nothing Then
                 ' Defensive coding - Exit with no exception if no addressess
                 ' Get Sender Email Address
-                messageSender = Nothing
                 messageSender = GetConfigurationSetting("messageSender")
                 If messageSender Is Nothing Then messageSender = "logwriter@notifications.example"
                 oMailMessage.From = New MailAddress(messageSender, IIf(Not GetConfigurationSetting("SystemName") Is Nothing, GetConfigurationSetting("SystemName"), "Log Writer"))
